@@ -738,7 +738,7 @@ Public Class InvClass
             Case 1
                 sqlField = " MaterialGroupCode, MaterialGroupID "
             Case 2
-                sqlField = " MaterialGroupName, MaterialGroupName "
+                sqlField = " MaterialGroupName, MaterialGroupID "
         End Select
 
         ' The table is dropped again so the ranks restart at 1 even if

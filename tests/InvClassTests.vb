@@ -4,7 +4,7 @@ Public Class InvClassTests
     <Fact>
     Public Sub Listing_ShowsComputedAndCountedStockInOrder()
         Seed()
-        Assert.True(Inv.MonthlyStock(Msg, Table, 0, 1, 3, 2024, False, "1,1,2", 1, 5, "", Cnn), Msg)
+        Assert.True(ListMarch(False), Msg)
         Assert.Equal("Egg:30.0000:30.0000|Flour:4000.0000:3500.0000|Salt:100.0000:100.0000|Sugar:2000.0000:2500.0000", _
             Text(Table, "MaterialName", "Amount", "RecordAmount"))
     End Sub
@@ -13,13 +13,13 @@ Public Class InvClassTests
     Public Sub Listing_MonthlyStockBaseListsOnlyTheShopsMaterials()
         Seed()
         Exec("UPDATE ProductLevel SET ListMaterialSetByMonthlyStock=1; INSERT INTO MonthlyStockMaterial VALUES (2,1,1),(4,1,1)")
-        Assert.True(Inv.MonthlyStock(Msg, Table, 0, 1, 3, 2024, False, "1,1,2", 1, 5, "", Cnn), Msg)
+        Assert.True(ListMarch(False), Msg)
         Assert.Equal("Salt|Sugar", Text(Table, "MaterialName"))
     End Sub
 
     <Fact>
     Public Sub Listing_FailureIsLogged()
-        Assert.False(Inv.MonthlyStock(Msg, Table, 0, 1, 3, 2024, False, "1,1,2", 1, 5, "", Cnn))
+        Assert.False(ListMarch(False))
         Assert.StartsWith("Main Module: ", Msg)
         Assert.Equal(Msg, Text("select ErrorMessage from ErrorLog"))
     End Sub
@@ -124,7 +124,7 @@ Public Class InvClassTests
     <Fact>
     Public Sub CostedListing_ShowsMonthsNetPriceAndAmount()
         Seed()
-        Assert.True(Inv.MonthlyStock(Msg, Table, 0, 1, 3, 2024, True, "1,1,2", 1, 5, "", Cnn), Msg)
+        Assert.True(ListMarch(True), Msg)
         Assert.Equal("Egg:60.0000:30.0000|Flour:250.0000:5000.0000|Salt:0.0000:0.0000|Sugar:100.0000:2000.0000", _
             Text(Table, "MaterialName", "NetPrice", "NetAmount"))
     End Sub

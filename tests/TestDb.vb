@@ -41,6 +41,10 @@ Public MustInherit Class TestDb
             "(4,1,1,1,1,1,'kg',3500,3.5),(4,1,2,2,1,1,'kg',2500,2.5)")
     End Sub
 
+    Protected Function ListMarch(ByVal CalculateCost As Boolean) As Boolean
+        Return Inv.MonthlyStock(Msg, Table, 0, 1, 3, 2024, CalculateCost, "1,1,2", 1, 5, "", Cnn)
+    End Function
+
     Protected Function Approve(ByVal selMonth As Integer, ByVal selYear As Integer) As Boolean
         Return Inv.MonthlyStock(Msg, Table, 1, 1, selMonth, selYear, True, "1,1,2", 1, 5, "count", Cnn)
     End Function

@@ -11,7 +11,7 @@ Public Class CostClass
     ''' </summary>
     Public Sub MaterialStdCost(ByVal TableName As String, ByVal selMonth As Integer, ByVal selYear As Integer, ByVal ShopID As Integer, ByVal objCnn As MySqlConnection)
         Dim sql As String = "DROP TABLE IF EXISTS " & TableName & ";" & _
-        "CREATE TABLE " & TableName & " (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID));" & _
+        "CREATE TEMPORARY TABLE " & TableName & " (MaterialID int, TotalPrice decimal(18,4), TotalAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID));" & _
         "INSERT INTO " & TableName & " (MaterialID,TotalPrice,TotalAmount) " & _
         "SELECT b.ProductID,SUM(b.ProductNetPrice*c.MovementInStock),SUM(b.UnitSmallAmount*c.MovementInStock) " & _
         "FROM Document a, DocDetail b, DocumentType c " & _

@@ -119,7 +119,7 @@ Public Class InvClass
             dt_lmsbms = getInfo.GetProductLevel(ShopID, objCnn)
 
             ' Create Temp Table Monthly Standard Cose with new 30 day cost
-            If CalculateCost Then
+            If CalculateCost Or ApproveTransfer = 1 Then
                 If UseNewStdCost = True Then '@# Get 30 Cost
                     Dim distShopID As Integer = ShopID
 
@@ -147,11 +147,11 @@ Public Class InvClass
                     "and a.productlevelid=" & distShopID.ToString
                     'Create temp Begin Stock
                     objDB.sqlExecute("Drop Table If Exists DummyMaterialCost_Begin", objCnn)
-                    objDB.sqlExecute("create table if not exists DummyMaterialCost_Begin (MaterialID int, BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
+                    objDB.sqlExecute("create temporary table if not exists DummyMaterialCost_Begin (MaterialID int, BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
                     objDB.sqlExecute("insert into DummyMaterialCost_Begin " & sql, objCnn)
 
                     objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlyStandardCost_Temp", objCnn)
-                    objDB.sqlExecute("create table DummyMonthlyStandardCost_Temp (MaterialID int, NetPrice decimal(18,4), NetAmount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
+                    objDB.sqlExecute("create temporary table DummyMonthlyStandardCost_Temp (MaterialID int, NetPrice decimal(18,4), NetAmount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
 
                     ' Only document types flagged CalculateStandardProfitLoss feed the cost
                     ' totals.
@@ -195,7 +195,7 @@ Public Class InvClass
 
             'Extra Recheck
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlyStock_Temp", objCnn)
-            objDB.sqlExecute("create table DummyMonthlyStock_Temp (MaterialID int, Amount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
+            objDB.sqlExecute("create temporary table DummyMonthlyStock_Temp (MaterialID int, Amount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
 
             ' This is the computed stock per material. It sums small-unit amounts of status 2
             ' documents in the window, each multiplied by its document type's MovementInStock.
@@ -216,7 +216,7 @@ Public Class InvClass
 
             'Create a temp table for Monthly Stock Doc
             objDB.sqlExecute("DROP TABLE IF EXISTS DummyDocMonthlyStock_Temp", objCnn)
-            objDB.sqlExecute("create table DummyDocMonthlyStock_Temp (MaterialID int, RecordAmount decimal(18,4), ProductAmount decimal(18,4), UnitID int, UnitName varchar(100), ProductUnit int, UnitRatio decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
+            objDB.sqlExecute("create temporary table DummyDocMonthlyStock_Temp (MaterialID int, RecordAmount decimal(18,4), ProductAmount decimal(18,4), UnitID int, UnitName varchar(100), ProductUnit int, UnitRatio decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
 
             ' These are the lines of the pending (status 1) count document, read from
             ' DocDetailTemp. A line drops out when UnitRatio has no row for its ProductUnit and
@@ -241,7 +241,7 @@ Public Class InvClass
                 Dim selDateFormat As String = DateTimeUtil.FormatDate(Date.DaysInMonth(selYear, selMonth), selMonth, selYear)
                 ' calculate result
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlyStockTransfer_Temp", objCnn)
-                objDB.sqlExecute("create table DummyMonthlyStockTransfer_Temp (MaterialID int, UnitSmallID int, UnitSmallName varchar(100), NetPrice decimal(18,4), NetAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), Amount decimal(18,4), RecordAmount decimal(18,4), ProductAmount decimal(18,4), UnitID int, UnitName varchar(100), ProductUnit int, UnitRatio decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
+                objDB.sqlExecute("create temporary table DummyMonthlyStockTransfer_Temp (MaterialID int, UnitSmallID int, UnitSmallName varchar(100), NetPrice decimal(18,4), NetAmount decimal(18,4), BeginningPricePerUnit decimal(18,4), Amount decimal(18,4), RecordAmount decimal(18,4), ProductAmount decimal(18,4), UnitID int, UnitName varchar(100), ProductUnit int, UnitRatio decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
                 If UseNewStdCost = True Then '@# 30 Cost
                     ' ListMaterialSetByMonthlyStock is read from the first ProductLevel row
                     ' returned for ShopID.
@@ -254,7 +254,7 @@ Public Class InvClass
                         " IF(d.ProductAmount is NULL,IF(c.Amount < 0,0,IF(c.Amount is NULL,0,c.Amount)),d.ProductAmount) AS ProductAmount, " & _
                         " IF(d.UnitID is NULL,a.UnitSmallID,d.UnitID) AS UnitID,IF(d.UnitName is NULL,u.UnitSmallName,d.UnitName) AS UnitName, " & _
                         " IF(d.ProductUnit is NULL,a.UnitSmallID,d.ProductUnit) AS ProductUnit,IF(d.UnitRatio is NULL,1,d.UnitRatio) AS UnitRatio " & _
-                        " from Materials a left outer join MonthlyStockMaterial b ON a.MaterialID=b.MaterialID AND b.ProductLevelID=" & ShopID.ToString & _
+                        " from Materials a inner join MonthlyStockMaterial b ON a.MaterialID=b.MaterialID AND b.ShopID=b.ProductLevelID AND b.ProductLevelID=" & ShopID.ToString & _
                         " left outer join DummyMonthlyStock_Temp c ON a.MaterialID=c.MaterialID" & _
                         " left outer join DummyDocMonthlyStock_Temp d ON a.MaterialID=d.MaterialID " & _
                         " left outer join DummyMonthlyStandardCost_Temp e ON a.MaterialID=e.MaterialID" & _
@@ -289,7 +289,7 @@ Public Class InvClass
                         " IF(d.ProductAmount is NULL,IF(c.Amount < 0,0,IF(c.Amount is NULL,0,c.Amount)),d.ProductAmount) AS ProductAmount, " & _
                         " IF(d.UnitID is NULL,a.UnitSmallID,d.UnitID) AS UnitID,IF(d.UnitName is NULL,u.UnitSmallName,d.UnitName) AS UnitName, " & _
                         " IF(d.ProductUnit is NULL,a.UnitSmallID,d.ProductUnit) AS ProductUnit,IF(d.UnitRatio is NULL,1,d.UnitRatio) AS UnitRatio " & _
-                        " from Materials a left outer join MonthlyStockMaterial b ON a.MaterialID=b.MaterialID AND b.ProductLevelID=" & ShopID.ToString & _
+                        " from Materials a inner join MonthlyStockMaterial b ON a.MaterialID=b.MaterialID AND b.ShopID=b.ProductLevelID AND b.ProductLevelID=" & ShopID.ToString & _
                         " left outer join DummyMonthlyStock_Temp c ON a.MaterialID=c.MaterialID" & _
                         " left outer join DummyDocMonthlyStock_Temp d ON a.MaterialID=d.MaterialID " & _
                          " left outer join DummyMonthlyStandardCost_Temp e ON a.MaterialID=e.MaterialID" & _
@@ -486,7 +486,7 @@ Public Class InvClass
                 " AND a.SelectUnitLargeID=b.UnitLargeID AND b.UnitLargeID=c.UnitLargeID" & _
                 " AND a.DocumentTypeID=7 AND a.IsDefault=1"
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyUnitSetting_Temp", objCnn)
-                objDB.sqlExecute("create table DummyUnitSetting_Temp (MaterialID int, UnitLargeID int, UnitSmallID int, UnitRatio decimal(18,4),UnitLargeName varchar(100), PRIMARY KEY  (MaterialID) )", objCnn)
+                objDB.sqlExecute("create temporary table DummyUnitSetting_Temp (MaterialID int, UnitLargeID int, UnitSmallID int, UnitRatio decimal(18,4),UnitLargeName varchar(100), PRIMARY KEY  (MaterialID) )", objCnn)
                 objDB.sqlExecute("insert into DummyUnitSetting_Temp (MaterialID,UnitLargeID,UnitSmallID,UnitRatio,UnitLargeName) " & sql, objCnn)
 
                 ' Monthly stock base lists only materials assigned to this shop in
@@ -545,7 +545,7 @@ Public Class InvClass
             ' exception text instead.
             ResponseText = "Main Module: " & ex.Message
             Dim collectErr As String = ResponseText
-            collectErr = "Insert INTO ErrorLog(ErrorTime, ErrorMessage) VALUES({d '2017-03-20'}, '" & MySqlHelper.EscapeString(collectErr) & "')"
+            collectErr = "Insert INTO ErrorLog(ErrorTime, ErrorMessage) VALUES(" & DateTimeUtil.CurrentDateTime & ", '" & MySqlHelper.EscapeString(collectErr) & "')"
             objDB.sqlExecute(collectErr, objCnn)
             Return False
         End Try
@@ -652,17 +652,17 @@ Public Class InvClass
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlyAdding_Temp", objCnn)
                 ' MaterialID is the primary key of these tables, so each material may appear only
                 ' once per source.
-                objDB.sqlExecute("create table DummyMonthlyAdding_Temp (MaterialID int, AddAmount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
+                objDB.sqlExecute("create temporary table DummyMonthlyAdding_Temp (MaterialID int, AddAmount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
                 sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=22 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & selMonth2.ToString & " and documentyear=" & selYear2.ToString
                 objDB.sqlExecute("insert into DummyMonthlyAdding_Temp (MaterialID,AddAmount) " & sql, objCnn)
 
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlyReduce_Temp", objCnn)
-                objDB.sqlExecute("create table DummyMonthlyReduce_Temp (MaterialID int, ReduceAmount decimal(18,4), PRIMARY KEY  (MaterialID) ) ", objCnn)
+                objDB.sqlExecute("create temporary table DummyMonthlyReduce_Temp (MaterialID int, ReduceAmount decimal(18,4), PRIMARY KEY  (MaterialID) ) ", objCnn)
                 sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=23 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & selMonth2.ToString & " and documentyear=" & selYear2.ToString
                 objDB.sqlExecute("insert into DummyMonthlyReduce_Temp (MaterialID,ReduceAmount) " & sql, objCnn)
 
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyCountStock_Temp", objCnn)
-                objDB.sqlExecute("create table DummyCountStock_Temp (MaterialID int, CountAmount decimal(18,4), PRIMARY KEY  (MaterialID) ) ", objCnn)
+                objDB.sqlExecute("create temporary table DummyCountStock_Temp (MaterialID int, CountAmount decimal(18,4), PRIMARY KEY  (MaterialID) ) ", objCnn)
                 sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=7 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & selMonth2.ToString & " and documentyear=" & selYear2.ToString
                 objDB.sqlExecute("insert into DummyCountStock_Temp (MaterialID,CountAmount) " & sql, objCnn)
 

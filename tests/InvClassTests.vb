@@ -10,11 +10,13 @@ Public Class InvClassTests
     End Sub
 
     <Fact>
-    Public Sub Listing_MonthlyStockBaseListsOnlyTheShopsMaterials()
+    Public Sub MonthlyStockBase_ListsAndPostsOnlyTheShopsMaterials()
         Seed()
         Exec("UPDATE ProductLevel SET ListMaterialSetByMonthlyStock=1; INSERT INTO MonthlyStockMaterial VALUES (2,1,1),(4,1,1)")
         Assert.True(ListMarch(False), Msg)
         Assert.Equal("Salt|Sugar", Text(Table, "MaterialName"))
+        Assert.True(Approve(3, 2024), Msg)
+        Assert.Equal("5:2|5:4|6:2", Text("select DocumentID,ProductID from DocDetail where DocumentID>=5 order by DocumentID,ProductID"))
     End Sub
 
     <Fact>
@@ -27,12 +29,32 @@ Public Class InvClassTests
     <Fact>
     Public Sub Approval_PostsCountOpeningAndAdjustmentDocuments()
         Seed()
-        Assert.True(Approve(3, 2024), Msg)
+        Assert.True(Approve(3, 2024, False), Msg)
         Assert.Equal("4:7:3:2024:2024-03-31:2|5:10:4:2024:2024-04-01:2|6:23:3:2024:2024-03-31:2|7:22:3:2024:2024-03-31:2", _
             Text("select DocumentID,DocumentTypeID,DocumentMonth,DocumentYear,DATE_FORMAT(DocumentDate,'%Y-%m-%d'),DocumentStatus from Document where DocumentID>=4 order by DocumentID"))
         Assert.Equal("4:1:3500.0000:3.5000|4:2:2500.0000:2.5000|5:1:3500.0000:3.5000|5:2:2500.0000:2.5000|5:3:30.0000:30.0000|5:4:100.0000:100.0000|6:1:500.0000:0.5000|7:2:500.0000:0.5000", _
             Text("select DocumentID,ProductID,UnitSmallAmount,ProductAmount from DocDetail where DocumentID>=4 order by DocumentID,ProductID"))
         Assert.Equal("0", Text("select count(*) from DocDetailTemp"))
+    End Sub
+
+    <Fact>
+    Public Sub Approval_KeepsItsWorkTablesWhileAnotherShopIsListed()
+        Seed()
+        Exec("INSERT INTO ProductLevel VALUES (2,0)")
+        Using locker As MySqlConnection = Cnn.Clone(), other As MySqlConnection = Cnn.Clone()
+            locker.Open() : locker.ChangeDatabase("inventory_test") : other.Open() : other.ChangeDatabase("inventory_test")
+            Dim lockTrx As MySqlTransaction = locker.BeginTransaction()
+            Call New CDBUtil().sqlExecute("INSERT INTO Property VALUES (1)", locker, lockTrx)
+            ' The approval builds its work tables, then waits for the Property row in its transaction.
+            Dim approval = Task.Run(Function() Inv.MonthlyStock(Msg, Table, 1, 1, 3, 2024, True, "1,1,2", 1, 5, "count", Cnn))
+            Do Until New CDBUtil().List("select count(*) from information_schema.processlist where info='select * from Property'", other).Rows(0)(0) = 1 OrElse approval.IsCompleted
+                Threading.Thread.Sleep(50)
+            Loop
+            Assert.True(New InvClass().MonthlyStock("", Nothing, 0, 2, 3, 2024, True, "1,1,2", 2, 6, "", other))
+            lockTrx.Rollback()
+            Assert.True(approval.Result, Msg)
+        End Using
+        Assert.Equal("1:3500.0000|2:2500.0000|3:30.0000|4:100.0000", Text("select ProductID,UnitSmallAmount from DocDetail where DocumentID=5 order by ProductID"))
     End Sub
 
     <Fact>

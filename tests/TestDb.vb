@@ -2,7 +2,7 @@
 
 ''' <summary>
 ''' Gives each test a new database, inventory_test, made from db/schema.sql on the server that
-''' INVENTORY_DB names. InvClass's work tables have fixed names, so tests run one at a time.
+''' INVENTORY_DB names. The tests share that database, so they run one at a time.
 ''' </summary>
 Public MustInherit Class TestDb
     Implements IDisposable
@@ -45,8 +45,8 @@ Public MustInherit Class TestDb
         Return Inv.MonthlyStock(Msg, Table, 0, 1, 3, 2024, CalculateCost, "1,1,2", 1, 5, "", Cnn)
     End Function
 
-    Protected Function Approve(ByVal selMonth As Integer, ByVal selYear As Integer) As Boolean
-        Return Inv.MonthlyStock(Msg, Table, 1, 1, selMonth, selYear, True, "1,1,2", 1, 5, "count", Cnn)
+    Protected Function Approve(ByVal selMonth As Integer, ByVal selYear As Integer, Optional ByVal CalculateCost As Boolean = True) As Boolean
+        Return Inv.MonthlyStock(Msg, Table, 1, 1, selMonth, selYear, CalculateCost, "1,1,2", 1, 5, "count", Cnn)
     End Function
 
     Protected Sub Exec(ByVal sql As String)

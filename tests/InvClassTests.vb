@@ -46,7 +46,7 @@ Public Class InvClassTests
             Dim lockTrx As MySqlTransaction = locker.BeginTransaction()
             Call New CDBUtil().sqlExecute("INSERT INTO Property VALUES (1)", locker, lockTrx)
             ' The approval builds its work tables, then waits for the Property row in its transaction.
-            Dim approval = Task.Run(Function() Inv.MonthlyStock(Msg, Table, 1, 1, 3, 2024, True, "1,1,2", 1, 5, "count", Cnn))
+            Dim approval = Task.Run(Function() Approve(3, 2024))
             Do Until New CDBUtil().List("select count(*) from information_schema.processlist where info='select * from Property'", other).Rows(0)(0) = 1 OrElse approval.IsCompleted
                 Threading.Thread.Sleep(50)
             Loop

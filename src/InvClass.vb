@@ -115,8 +115,8 @@ Public Class InvClass
             Dim stringMonthlyStock As String = DateTimeUtil.FormatDate(1, stockMonth, stockYear)
             Dim stringNextMonthlyStock As String = DateTimeUtil.FormatDate(1, nextStockMonth, nextStockYear)
 
-            Dim dt_lmsbms As DataTable = New DataTable
-            dt_lmsbms = getInfo.GetProductLevel(ShopID, objCnn)
+            Dim dtProductLevel As DataTable = New DataTable
+            dtProductLevel = getInfo.GetProductLevel(ShopID, objCnn)
 
             ' Create Temp Table Monthly Standard Cose with new 30 day cost
             If CalculateCost Or ApproveTransfer = 1 Then
@@ -133,7 +133,7 @@ Public Class InvClass
                         End If
                     Next
                     If foundCT = True Then
-                        If dt_lmsbms.Rows(0).Item("CalculateCostType") > 0 Then
+                        If dtProductLevel.Rows(0).Item("CalculateCostType") > 0 Then
                         End If
                     End If
 
@@ -245,7 +245,7 @@ Public Class InvClass
                 If UseNewStdCost = True Then '@# 30 Cost
                     ' ListMaterialSetByMonthlyStock is read from the first ProductLevel row
                     ' returned for ShopID.
-                    If (dt_lmsbms.Rows(0).Item("ListMaterialSetByMonthlyStock") = 1) Then 'Monthly Stock Base
+                    If (dtProductLevel.Rows(0).Item("ListMaterialSetByMonthlyStock") = 1) Then 'Monthly Stock Base
                         sql = "select a.MaterialID,a.UnitSmallID, u.UnitSmallName, bg.BeginningPricePerUnit, " & _
                         "IF(e.NetPrice is NULL,0,e.NetPrice) AS NetPrice, " & _
                         " IF(e.NetAmount is NULL,0,e.NetAmount) AS NetAmount, " & _
@@ -278,7 +278,7 @@ Public Class InvClass
                         " where a.Deleted=0 HAVING u.UnitSmallName is not NULL"
                     End If
                 Else '@# 50 Cost
-                    If (dt_lmsbms.Rows(0).Item("ListMaterialSetByMonthlyStock") = 1) Then 'Monthly Stock Base
+                    If (dtProductLevel.Rows(0).Item("ListMaterialSetByMonthlyStock") = 1) Then 'Monthly Stock Base
                         ' In this branch BeginningPricePerUnit is taken from the standard cost
                         ' table, not from DummyMaterialCost_Begin.
                         sql = "select a.MaterialID,a.UnitSmallID, u.UnitSmallName, e.BeginningPricePerUnit, " & _
@@ -386,18 +386,18 @@ Public Class InvClass
                             Return False
                         End Try
                         ' Insert DocDetail 
-                        Dim AllTinTrLn As New StringBuilder
-                        AllTinTrLn.Append("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, ProductAmount, ProductPricePerUnit, ProductNetPrice, UnitName, UnitSmallAmount, UnitID) VALUES ")
+                        Dim AllReduceDetail As New StringBuilder
+                        AllReduceDetail.Append("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, ProductAmount, ProductPricePerUnit, ProductNetPrice, UnitName, UnitSmallAmount, UnitID) VALUES ")
                         For i = 0 To dtTemp.Rows.Count - 1
                             If i > 0 Then
-                                AllTinTrLn.Append(",")
+                                AllReduceDetail.Append(",")
                             End If
                             ' ProductAmount is the difference converted to the counted unit:
                             ' DiffAmount 24 with UnitRatio 12 gives 2. UnitSmallAmount keeps the
                             ' 24 in small units, and both prices are written as 0.
-                            AllTinTrLn.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
+                            AllReduceDetail.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
                         Next
-                        sql = AllTinTrLn.ToString
+                        sql = AllReduceDetail.ToString
                         Try
                             objDB.sqlExecute(sql, objCnn, docTrx)
                         Catch ex As Exception
@@ -423,15 +423,15 @@ Public Class InvClass
                             Return False
                         End Try
                         ' Insert DocDetail 
-                        Dim AllUnUtrLn As New StringBuilder
-                        AllUnUtrLn.Append("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, ProductAmount, ProductPricePerUnit, ProductNetPrice, UnitName, UnitSmallAmount, UnitID) VALUES ")
+                        Dim AllAddDetail As New StringBuilder
+                        AllAddDetail.Append("INSERT INTO DocDetail (DocDetailID, DocumentID, ShopID, ProductID, ProductUnit, ProductAmount, ProductPricePerUnit, ProductNetPrice, UnitName, UnitSmallAmount, UnitID) VALUES ")
                         For i = 0 To dtTemp.Rows.Count - 1
                             If i > 0 Then
-                                AllUnUtrLn.Append(",")
+                                AllAddDetail.Append(",")
                             End If
-                            AllUnUtrLn.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
+                            AllAddDetail.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
                         Next
-                        sql = AllUnUtrLn.ToString
+                        sql = AllAddDetail.ToString
                         Try
                             objDB.sqlExecute(sql, objCnn, docTrx)
                         Catch ex As Exception
@@ -491,7 +491,7 @@ Public Class InvClass
 
                 ' Monthly stock base lists only materials assigned to this shop in
                 ' MonthlyStockMaterial. Otherwise every non-deleted material is listed.
-                If dt_lmsbms.Rows(0).Item("ListMaterialSetByMonthlyStock") = 1 Then 'Monthly Stock Base
+                If dtProductLevel.Rows(0).Item("ListMaterialSetByMonthlyStock") = 1 Then 'Monthly Stock Base
 
                     sql = "select mg.MaterialGroupID,mg.MaterialGroupCode,mg.MaterialGroupName,md.MaterialDeptID,md.MaterialDeptCode,md.MaterialDeptName, a.MaterialID,a.MaterialCode,a.MaterialName,a.MaterialID,a.MaterialName,a.UnitSmallID,u.UnitSmallName,b.MaterialID AS MonthlyMaterialID, c.MaterialID AS CostMaterialID, d.MaterialID AS RecordMaterialID, IF(c.Amount is NULL,0,c.Amount) As Amount, IF(d.RecordAmount is NULL, c.Amount, d.RecordAmount) As RecordAmount,x.UnitLargeID AS SelUnitID,x.UnitLargeName AS SelUnitName, IF(x.UnitRatio is NULL, 1, x.UnitRatio) AS UnitRatio,d.ProductAmount,d.UnitID,d.UnitName" & _
                     CheckColumns & _
@@ -629,14 +629,14 @@ Public Class InvClass
             ' Approving month M writes its count and adjustments under M and the opening document
             ' under M+1. The report for month M therefore reads counts and adjustments from the
             ' previous month. Example: January reads December of selYear - 1.
-            Dim selMonth2 As Integer
-            Dim selYear2 As Integer
+            Dim prevMonth As Integer
+            Dim prevYear As Integer
             If selMonth = 1 Then
-                selMonth2 = 12
-                selYear2 = selYear - 1
+                prevMonth = 12
+                prevYear = selYear - 1
             Else
-                selMonth2 = selMonth - 1
-                selYear2 = selYear
+                prevMonth = selMonth - 1
+                prevYear = selYear
             End If
 
             Dim stringMonthlyStock As String = DateTimeUtil.FormatDate(1, selMonth, selYear)
@@ -653,17 +653,17 @@ Public Class InvClass
                 ' MaterialID is the primary key of these tables, so each material may appear only
                 ' once per source.
                 objDB.sqlExecute("create temporary table DummyMonthlyAdding_Temp (MaterialID int, AddAmount decimal(18,4), PRIMARY KEY  (MaterialID) )", objCnn)
-                sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=22 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & selMonth2.ToString & " and documentyear=" & selYear2.ToString
+                sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=22 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & prevMonth.ToString & " and documentyear=" & prevYear.ToString
                 objDB.sqlExecute("insert into DummyMonthlyAdding_Temp (MaterialID,AddAmount) " & sql, objCnn)
 
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyMonthlyReduce_Temp", objCnn)
                 objDB.sqlExecute("create temporary table DummyMonthlyReduce_Temp (MaterialID int, ReduceAmount decimal(18,4), PRIMARY KEY  (MaterialID) ) ", objCnn)
-                sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=23 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & selMonth2.ToString & " and documentyear=" & selYear2.ToString
+                sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=23 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & prevMonth.ToString & " and documentyear=" & prevYear.ToString
                 objDB.sqlExecute("insert into DummyMonthlyReduce_Temp (MaterialID,ReduceAmount) " & sql, objCnn)
 
                 objDB.sqlExecute("DROP TABLE IF EXISTS DummyCountStock_Temp", objCnn)
                 objDB.sqlExecute("create temporary table DummyCountStock_Temp (MaterialID int, CountAmount decimal(18,4), PRIMARY KEY  (MaterialID) ) ", objCnn)
-                sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=7 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & selMonth2.ToString & " and documentyear=" & selYear2.ToString
+                sql = "select b.ProductID,b.ProductAmount from document a, docdetail b where a.DocumentID=b.DocumentID and a.ShopID=b.ShopID AND documenttypeid=7 and documentstatus=2 and ProductLevelID=" & ShopID.ToString & " and documentmonth=" & prevMonth.ToString & " and documentyear=" & prevYear.ToString
                 objDB.sqlExecute("insert into DummyCountStock_Temp (MaterialID,CountAmount) " & sql, objCnn)
 
                 'Temp Table

@@ -32,7 +32,6 @@ Public Class InvClass
             'Prepare datetime
             Dim DocumentDateTime As String = DateTimeUtil.CurrentDateTime
             Dim sql As String
-            Dim CheckDocumentNo As String = ""
             Dim OtherField As String = ""
             Dim CheckColumns As String
             Dim CheckTable As String
@@ -115,14 +114,11 @@ Public Class InvClass
             Dim stringMonthlyStock As String = DateTimeUtil.FormatDate(1, stockMonth, stockYear)
             Dim stringNextMonthlyStock As String = DateTimeUtil.FormatDate(1, nextStockMonth, nextStockYear)
 
-            Dim dtProductLevel As DataTable = New DataTable
-            dtProductLevel = getInfo.GetProductLevel(ShopID, objCnn)
+            Dim dtProductLevel As DataTable = getInfo.GetProductLevel(ShopID, objCnn)
 
             ' Create Temp Table Monthly Standard Cose with new 30 day cost
             If CalculateCost Or ApproveTransfer = 1 Then
                 If UseNewStdCost = True Then '@# Get 30 Cost
-                    Dim distShopID As Integer = ShopID
-
                     'Check New Field
                     Dim dtDesc As DataTable = objDB.List("describe ProductLevel", objCnn)
                     Dim foundCT As Boolean = False
@@ -144,7 +140,7 @@ Public Class InvClass
                     "and a.documenttypeid=10 and a.documentstatus=2 " & _
                     "and  MONTH(a.documentdate) = " & selMonth.ToString & " " & _
                     "AND YEAR(a.documentdate) = " & selYear.ToString & " " & _
-                    "and a.productlevelid=" & distShopID.ToString
+                    "and a.productlevelid=" & ShopID.ToString
                     'Create temp Begin Stock
                     objDB.sqlExecute("Drop Table If Exists DummyMaterialCost_Begin", objCnn)
                     objDB.sqlExecute("create temporary table if not exists DummyMaterialCost_Begin (MaterialID int, BeginningPricePerUnit decimal(18,4), PRIMARY KEY (MaterialID))", objCnn)
@@ -166,7 +162,7 @@ Public Class InvClass
                     " AND c.LangID=1" & _
                     " AND c.CalculateStandardProfitLoss=1" & _
                     " AND a.DocumentStatus=2" & _
-                    " AND a.ProductLevelID=" & distShopID.ToString & _
+                    " AND a.ProductLevelID=" & ShopID.ToString & _
                     " GROUP BY b.ProductID"
                     objDB.sqlExecute("insert into DummyMonthlyStandardCost_Temp (MaterialID,NetPrice,NetAmount) " & sql, objCnn)
 
@@ -358,7 +354,7 @@ Public Class InvClass
                             AllField.Append(",")
                         End If
                         ' Multiply PricePerUnit with RecordAmount for ProductNetPrice
-                        AllField.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("ProductUnit").ToString & "," & dtTemp.Rows(i).Item("ProductAmount").ToString & "," & dtTemp.Rows(i).Item("PricePerUnit").ToString & "," & (dtTemp.Rows(i).Item("PricePerUnit") * dtTemp.Rows(i).Item("RecordAmount")).ToString & ",'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("RecordAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
+                        AllField.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("ProductUnit").ToString & "," & dtTemp.Rows(i).Item("ProductAmount").ToString & "," & dtTemp.Rows(i).Item("PricePerUnit").ToString & "," & (dtTemp.Rows(i).Item("PricePerUnit") * dtTemp.Rows(i).Item("RecordAmount")).ToString & ",'" & MySqlHelper.EscapeString(dtTemp.Rows(i).Item("UnitName")) & "'," & dtTemp.Rows(i).Item("RecordAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
                     Next
 
                     sql = AllField.ToString
@@ -395,7 +391,7 @@ Public Class InvClass
                             ' ProductAmount is the difference converted to the counted unit:
                             ' DiffAmount 24 with UnitRatio 12 gives 2. UnitSmallAmount keeps the
                             ' 24 in small units, and both prices are written as 0.
-                            AllReduceDetail.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
+                            AllReduceDetail.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(dtTemp.Rows(i).Item("UnitName")) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
                         Next
                         sql = AllReduceDetail.ToString
                         Try
@@ -429,7 +425,7 @@ Public Class InvClass
                             If i > 0 Then
                                 AllAddDetail.Append(",")
                             End If
-                            AllAddDetail.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(CType(dtTemp.Rows(i).Item("UnitName"), String)) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
+                            AllAddDetail.Append("(" & (i + 1).ToString & "," & docID.ToString & "," & KeyID.ToString & "," & dtTemp.Rows(i).Item("MaterialID").ToString & "," & dtTemp.Rows(i).Item("UnitSmallID").ToString & "," & (dtTemp.Rows(i).Item("DiffAmount") / dtTemp.Rows(i).Item("UnitRatio")).ToString & ",0,0,'" & MySqlHelper.EscapeString(dtTemp.Rows(i).Item("UnitName")) & "'," & dtTemp.Rows(i).Item("DiffAmount").ToString & "," & dtTemp.Rows(i).Item("UnitID").ToString & ")")
                         Next
                         sql = AllAddDetail.ToString
                         Try
@@ -544,9 +540,7 @@ Public Class InvClass
             ' Only ex.Message is kept here. The sub-module messages above carry the full SQL and
             ' exception text instead.
             ResponseText = "Main Module: " & ex.Message
-            Dim collectErr As String = ResponseText
-            collectErr = "Insert INTO ErrorLog(ErrorTime, ErrorMessage) VALUES(" & DateTimeUtil.CurrentDateTime & ", '" & MySqlHelper.EscapeString(collectErr) & "')"
-            objDB.sqlExecute(collectErr, objCnn)
+            objDB.sqlExecute("Insert INTO ErrorLog(ErrorTime, ErrorMessage) VALUES(" & DateTimeUtil.CurrentDateTime & ", '" & MySqlHelper.EscapeString(ResponseText) & "')", objCnn)
             Return False
         End Try
     End Function
@@ -619,12 +613,8 @@ Public Class InvClass
     ByVal OrderBy As String, ByVal ViewType As Integer, ByVal objCnn As MySqlConnection) As Boolean
 
         Try
-            'Prepare datetime
-            Dim DocumentDateTime As String = DateTimeUtil.CurrentDateTime
             Dim sql As String
-            Dim CheckDocumentNo As String = ""
             Dim OtherField As String = ""
-            Dim AllField As New StringBuilder
 
             ' Approving month M writes its count and adjustments under M and the opening document
             ' under M+1. The report for month M therefore reads counts and adjustments from the
